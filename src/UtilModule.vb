@@ -1,0 +1,26 @@
+Option Strict On
+Option Explicit On 
+
+Imports Microsoft.Data.Odbc
+
+Module UtilModule
+
+    ''' <summary>
+    ''' Builds an ODBC timestamp escape. InvariantCulture keeps the Gregorian calendar and digits
+    ''' whatever the server culture.
+    ''' </summary>
+    Public Function FormatDateTime(ByVal dt As Date) As String
+        Dim culDt As Globalization.CultureInfo
+        culDt = Globalization.CultureInfo.InvariantCulture
+        Return "{ ts '" & dt.ToString("yyyy-MM-dd HH:mm:ss", culDt) & "' }"
+    End Function
+
+    ''' <summary>
+    ''' ODBC date escape; the time of day is dropped.
+    ''' </summary>
+    Public Function FormatDate(ByVal dt As Date) As String
+        Dim culDt As Globalization.CultureInfo
+        culDt = Globalization.CultureInfo.InvariantCulture
+        Return "{ d '" & dt.ToString("yyyy-MM-dd", culDt) & "' }"
+    End Function
+End Module
