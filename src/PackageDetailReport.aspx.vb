@@ -3,7 +3,7 @@ Imports System.Web.UI.WebControls
 Imports System.Drawing
 Imports System.Data
 Imports System.Math
-Imports Microsoft.Data.Odbc
+Imports System.Data.Odbc
 Imports POSMySQL
 Public Class PackageDetailReport
     Inherits System.Web.UI.Page
@@ -13,7 +13,7 @@ Public Class PackageDetailReport
     ''' </summary>
     Private DisplayPackageHistoryFileName As String = "PackageDetail.aspx"
     Private conn As New POSMySQL.POSControl.CDBUtil
-    Private reportCnn As Microsoft.Data.Odbc.OdbcConnection
+    Private reportCnn As System.Data.Odbc.OdbcConnection
 
 #Region " Web Form Designer Generated Code "
 

@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On 
 
-Imports Microsoft.Data.Odbc
+Imports System.Data.Odbc
 
 Module UtilModule
 

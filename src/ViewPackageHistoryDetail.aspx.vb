@@ -5,7 +5,7 @@ Public Class ViewPackageHistoryDetail
     Protected WithEvents lblHeader As System.Web.UI.WebControls.Label
 
     Dim conn As New POSMySQL.POSControl.CDBUtil
-    Dim reportCnn As Microsoft.Data.Odbc.OdbcConnection
+    Dim reportCnn As System.Data.Odbc.OdbcConnection
 
 #Region " Web Form Designer Generated Code "
 

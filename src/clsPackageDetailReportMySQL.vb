@@ -1,6 +1,6 @@
 Imports POSMySQL.clsUtil
 Imports POSMySQL.POSControl
-Imports Microsoft.Data.Odbc
+Imports System.Data.Odbc
 
 ''' <summary>
 ''' Builds the package report through a chain of work tables. CreatePackageDetailTempTable comes
