@@ -11,7 +11,7 @@ Public Class PackageDetailReport
     ''' <summary>
     ''' This is the page opened in the history window by each package link.
     ''' </summary>
-    Private DisplayPackageHistoryFileName As String = "PackageDetail.aspx"
+    Private DisplayPackageHistoryFileName As String = "ViewPackageHistoryDetail.aspx"
     Private conn As New POSMySQL.POSControl.CDBUtil
     Private reportCnn As System.Data.Odbc.OdbcConnection
 
