@@ -545,7 +545,7 @@ Public Class clsPackageDetailReportMySQL
                      " ph.ProductName, ph.ProductCode, ph.PackageStatus, ph.UseDate, ph.StartTime, ph.DurationTime " & _
                      "From SelectPackageTemp sp, PackageHistoryDetailTemp ph " & _
                      "Where ph.PackageID = sp.PackageID AND ph.ProductLevelID = sp.ProductLevelID " & _
-                     "Order by sp.ProductCode, sp.PackageID, sp.productLevelID, ph.PackageStatus DESC,  " & _
+                     "Order by " & strOrderBy & ", sp.ProductCode, sp.PackageID, sp.productLevelID, ph.PackageStatus DESC,  " & _
                      "  ph.UseDate, ph.StartTime "
         GetPackageDetailReport = DBUtil.List(sql, objCnn)
     End Function
@@ -584,7 +584,7 @@ Public Class clsPackageDetailReportMySQL
                      "From SelectPackageTemp sp, PackageHistoryDetailTemp ph LEFT OUTER JOIN PackageCommissionDetailTemp pc " & _
                      " ON ph.PackageID = pc.PackageID AND ph.ProductLevelID = pc.ProductLevelID AND ph.ProductID = pc.ProductID " & _
                      "Where ph.PackageID = sp.PackageID AND ph.ProductLevelID = sp.ProductLevelID " & _
-                     "Order by sp.ProductCode, sp.PackageID, sp.productLevelID, ph.PackageStatus DESC,  " & _
+                     "Order by " & strOrderBy & ", sp.ProductCode, sp.PackageID, sp.productLevelID, ph.PackageStatus DESC,  " & _
                      "  ph.UseDate, ph.StartTime "
         GetPackageDetailReportIncludeCommission = DBUtil.List(sql, objCnn)
     End Function
