@@ -1,9 +1,6 @@
 ' Stand-in for the point-of-sale library's POSControl.CDBUtil, which is not to be had: only the
 ' members that the report calls, running the SQL it is given over System.Data.Odbc. The connection
 ' string is the "POSMySQL" entry of the site's Web.config.
-Imports System.Configuration
-Imports System.Data
-Imports System.Data.Odbc
 
 Namespace POSControl
 
