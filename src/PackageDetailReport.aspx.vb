@@ -43,7 +43,7 @@ Public Class PackageDetailReport
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' A connection is set up on every request, including postbacks, before any control is
-        ' touched.
+        ' touched, and closed when the page unloads.
         reportCnn = conn.EstablishConnection()
 
         Call SetDataGridAppearance()
@@ -62,6 +62,10 @@ Public Class PackageDetailReport
         End If
         lblReportHeader.Text = "รายงานแสดงรายละเอียดของ Package"
 
+    End Sub
+
+    Private Sub Page_Unload(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Unload
+        If Not reportCnn Is Nothing Then reportCnn.Close()
     End Sub
 
     Private Sub SetDataGridAppearance()

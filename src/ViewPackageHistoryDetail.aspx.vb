@@ -36,6 +36,10 @@ Public Class ViewPackageHistoryDetail
         LoadPackageHistoryDetail(PackageID, ProductLevelID, ShowCommission)
     End Sub
 
+    Private Sub Page_Unload(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Unload
+        If Not reportCnn Is Nothing Then reportCnn.Close()
+    End Sub
+
     Private Sub SetDataGridAppearance()
         Dim backcolor As String = GlobalParam.AdminBGColor
         If backcolor <> "" Then

@@ -18,6 +18,15 @@ Public Class HistoryPageTests
         Assert.Equal({"13:30 - 15:00", "S7 Cat  Wong"}, rows(1).Skip(3))
         Assert.Equal({"-", "-", "-"}, rows(2).Skip(2))
         Assert.Equal({"-", "-", "-"}, rows(3).Skip(2))
+
+        ' Each request closes the connection that it opened, also when the package is not found.
+        Dim before = OpenConnectionIDs()
+        For i = 1 To 3
+            GetPage("ViewPackageHistoryDetail.aspx?PackageID=100&ProductLevelID=1&ShowCommission=0")
+            Assert.Empty(OpenConnectionIDs().Except(before))
+            Assert.Throws(Of WebException)(Function() GetPage("ViewPackageHistoryDetail.aspx?PackageID=999&ProductLevelID=1&ShowCommission=0"))
+            Assert.Empty(OpenConnectionIDs().Except(before))
+        Next
     End Sub
 
     <Fact>

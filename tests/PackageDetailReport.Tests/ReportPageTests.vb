@@ -26,6 +26,13 @@ Public Class ReportPageTests
         Assert.Matches("id=""optByPackageName""[^>]*checked=""checked""", page)
         Assert.True(IsDisabled(page, "lstMemberName"))
         Assert.False(IsDisabled(page, "lstPackageName"))
+
+        ' Each request closes the connection that it opened.
+        Dim before = OpenConnectionIDs()
+        For i = 1 To 3
+            GetPage("PackageDetailReport.aspx")
+            Assert.Empty(OpenConnectionIDs().Except(before))
+        Next
     End Sub
 
     <Fact>

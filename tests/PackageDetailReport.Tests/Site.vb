@@ -12,6 +12,17 @@ Public Module Site
         Return cnn
     End Function
 
+    ''' <summary>The IDs of the database connections open now, the one that asks left out.</summary>
+    Public Function OpenConnectionIDs() As Long()
+        Using cnn = Connect(), cmd As New OdbcCommand("SELECT ID FROM information_schema.PROCESSLIST WHERE ID <> CONNECTION_ID()", cnn), reader = cmd.ExecuteReader()
+            Dim ids As New List(Of Long)
+            While reader.Read()
+                ids.Add(CLng(reader(0)))
+            End While
+            Return ids.ToArray()
+        End Using
+    End Function
+
     ''' <summary>Inserts rows of values, in the table's column order, as parameters.</summary>
     Public Sub Insert(ByVal table As String, ByVal ParamArray rows()() As Object)
         Dim marks = rows.Select(Function(row) "(" & String.Join(",", row.Select(Function(v) "?")) & ")")
