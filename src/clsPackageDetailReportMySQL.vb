@@ -285,7 +285,7 @@ Public Class clsPackageDetailReportMySQL
     ''' </summary>
     Sub CreatePackageUseAndUnuseDetail(ByVal objCnn As OdbcConnection)
         Dim strSQL As String
-        Dim i, strltrNumber, intLeftFilled, intUseFilled As Integer
+        Dim i, intTotalAmount, intLeftFilled, intUseFilled As Integer
         Dim dt As DataTable
 
         'Create Table UsePackage
@@ -351,10 +351,10 @@ Public Class clsPackageDetailReportMySQL
 
             ' The total is used plus left. For example, 3 used and 7 left gives a TotalAmount
             ' of 10.
-            strltrNumber = intUseFilled + intLeftFilled
+            intTotalAmount = intUseFilled + intLeftFilled
 
             strSQL = "Insert INTO PackageUsageTemp VALUES(" & dt.Rows(i)("PackageID") & "," & dt.Rows(i)("ProductLevelID") & _
-                          ", " & strltrNumber & ", " & intUseFilled & ", " & intLeftFilled & ")"
+                          ", " & intTotalAmount & ", " & intUseFilled & ", " & intLeftFilled & ")"
             DBUtil.sqlExecute(strSQL, objCnn)
         Next 'i
 
@@ -371,7 +371,7 @@ Public Class clsPackageDetailReportMySQL
     ''' joined to the product used.
     ''' </summary>
     Sub CreatePackageHitoryDetail(ByVal objCnn As OdbcConnection)
-        Dim strSQL, strName As String
+        Dim strSQL, strProductCode As String
         Dim i As Integer
         Dim dt As DataTable
 
@@ -394,8 +394,8 @@ Public Class clsPackageDetailReportMySQL
         dt = DBUtil.List(strSQL, objCnn)
 
         For i = 0 To dt.Rows.Count - 1
-            If strName <> dt.Rows(i)("ProductCode") Then
-                strName = dt.Rows(i)("ProductCode")
+            If strProductCode <> dt.Rows(i)("ProductCode") Then
+                strProductCode = dt.Rows(i)("ProductCode")
 
                 strSQL = "Insert INTO ProductInPackageHistory(ProductID, ProductName, ProductCode) " & _
                                "VALUES (" & dt.Rows(i)("ProductID") & ", '" & SqlText(dt.Rows(i)("ProductName")) & "', " & _
@@ -443,7 +443,6 @@ Public Class clsPackageDetailReportMySQL
     ''' </summary>
     Sub CreatePackageCommissionDetail(ByVal objCnn As OdbcConnection)
         Dim strSQL As String
-        Dim dt As DataTable
 
         strSQL = "Drop Table If Exists CommissionProductTemp;"
         DBUtil.sqlExecute(strSQL, objCnn)
@@ -502,7 +501,7 @@ Public Class clsPackageDetailReportMySQL
     End Sub
 
     ''' <summary>
-    ''' Reads the work tables, so the build steps must have run first. StatusDESC lists used
+    ''' Reads the work tables, so the build steps must have run first. PackageStatus DESC lists used
     ''' entries (1) before unused ones (0), then by date and start time.
     ''' </summary>
     Function GetPackageHistoryDetail(ByVal objCnn As OdbcConnection, ByVal packageID As Integer, _
