@@ -71,12 +71,10 @@ Public Class PackageDetailReport
     Private Sub SetDataGridAppearance()
 
         Dim bgColor As String = GlobalParam.AdminBGColor
-        Dim vbClr As String
         If Not bgColor = "" Then
             ' This turns "#RRGGBB" into a VB hex literal for CInt, e.g. "#336699" → "&H336699" →
             ' 3368601. Mid drops the first character whatever it is.
-            vbClr = "&H" & Mid(bgColor, 2)
-            dtgDisplayReport.HeaderStyle.BackColor = Color.FromArgb(CInt(vbClr))
+            dtgDisplayReport.HeaderStyle.BackColor = Color.FromArgb(CInt("&H" & Mid(bgColor, 2)))
         End If
 
     End Sub
@@ -130,8 +128,6 @@ Public Class PackageDetailReport
         oRsBuyer.Columns.Add("LastName")
         oRsBuyer.Columns.Add("ListValue")
 
-        Dim listValue As String
-
         For i = 0 To rsTemp.Rows.Count - 1
             oRow = oRsBuyer.NewRow
             oRow("MemberID") = rsTemp.Rows(i).Item("MemberID")
@@ -141,8 +137,7 @@ Public Class PackageDetailReport
             ' CreatePackageDetailReport splits this value on commas: index 0 is MemberID, 1
             ' FirstName, 2 LastName. The fields keep those positions only while names hold no
             ' comma.
-            listValue = rsTemp.Rows(i).Item("MemberID") & "," & rsTemp.Rows(i).Item("FirstName") & "," & rsTemp.Rows(i).Item("LastName")
-            oRow("ListValue") = listValue
+            oRow("ListValue") = rsTemp.Rows(i).Item("MemberID") & "," & rsTemp.Rows(i).Item("FirstName") & "," & rsTemp.Rows(i).Item("LastName")
             oRsBuyer.Rows.Add(oRow)
 
         Next
@@ -215,7 +210,7 @@ Public Class PackageDetailReport
             ReDim MemberID(-1)
             For i = 0 To lstMemberName.Items.Count - 1
                 If lstMemberName.Items(i).Selected = True Then
-                    strName = Split(CStr(lstMemberName.Items(i).Value), ",")
+                    strName = Split(lstMemberName.Items(i).Value, ",")
                     ' Selected buyers with a positive MemberID are searched in one batch. Buyers
                     ' without one are searched by first and last name, one call per buyer.
                     If CInt(strName(0)) > 0 Then
@@ -245,7 +240,7 @@ Public Class PackageDetailReport
                 If lstPackageName.Items(i).Selected = True Then
                     ' intMemberIndex is still 0 here, because only one branch runs per call.
                     ReDim Preserve arrProductCode(intMemberIndex)
-                    arrProductCode(intMemberIndex) = CStr(lstPackageName.Items(i).Value)
+                    arrProductCode(intMemberIndex) = lstPackageName.Items(i).Value
                     intMemberIndex += 1
                 End If
             Next

@@ -10,17 +10,13 @@ Module UtilModule
     ''' whatever the server culture.
     ''' </summary>
     Public Function FormatDateTime(ByVal dt As Date) As String
-        Dim culDt As Globalization.CultureInfo
-        culDt = Globalization.CultureInfo.InvariantCulture
-        Return "{ ts '" & dt.ToString("yyyy-MM-dd HH:mm:ss", culDt) & "' }"
+        Return "{ ts '" & dt.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' }"
     End Function
 
     ''' <summary>
     ''' ODBC date escape; the time of day is dropped.
     ''' </summary>
     Public Function FormatDate(ByVal dt As Date) As String
-        Dim culDt As Globalization.CultureInfo
-        culDt = Globalization.CultureInfo.InvariantCulture
-        Return "{ d '" & dt.ToString("yyyy-MM-dd", culDt) & "' }"
+        Return "{ d '" & dt.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "' }"
     End Function
 End Module

@@ -99,8 +99,7 @@ Public Class ViewPackageHistoryDetail
             rsRow = rsTable.NewRow
             ' Numbers rows from 1 in query order, e.g. "1.", "2.".
             rsRow("No") = i + 1 & "."
-            tempStr = HtmlText(details.Rows(i).Item("ProductCode")) & " " & HtmlText(details.Rows(i).Item("ProductName"))
-            rsRow("Product Name") = tempStr
+            rsRow("Product Name") = HtmlText(details.Rows(i).Item("ProductCode")) & " " & HtmlText(details.Rows(i).Item("ProductName"))
 
             ' Status 0 marks an unused item, with no date, time or staff. Its commission counts
             ' toward the unused value (totalPrice), not totalCommission.
@@ -121,8 +120,7 @@ Public Class ViewPackageHistoryDetail
                 End If
             Else
                 'start date
-                tempStr = Format(details.Rows(i).Item("UseDate"), "Medium Date")
-                rsRow("Use Date") = tempStr
+                rsRow("Use Date") = Format(details.Rows(i).Item("UseDate"), "Medium Date")
 
                 'start time
                 If Not IsDBNull(details.Rows(i).Item("StartTime")) Then
